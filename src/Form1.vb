@@ -147,7 +147,7 @@ Public Class Form1
         ' Only USB ports get a capture window, one per port name; if that port already has a
         ' window, it is restored and brought to the front.
         For Each aOpenedPort As ComportManager.OpenedPort In ComportMngr.openedPorts
-            If aOpenedPort.Type = ComportManager.OpenedPort.Typ.Usb Then
+            If aOpenedPort.Type = ComportManager.PortType.PORT_USB Then
                 If CurrentCaptures(aOpenedPort.Com.portName) Is Nothing Then
                     Dim frm As New FormCapture
                     frm.PortName = aOpenedPort.Com.portName
