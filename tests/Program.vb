@@ -15,6 +15,7 @@ Friend Module Program
                                        If pending.Count > 0 AndAlso pending.Peek()() Then pending.Dequeue()
                                        If clock.Elapsed.TotalSeconds > 30 Then Application.Exit()
                                    End Sub
+            ' Under Mono a run leaves a message that would end the next dialog at once.
             Application.DoEvents()
             Call New RemoteScreenOPH.My.MyApplication().Run({})
         End Using

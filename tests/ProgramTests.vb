@@ -12,15 +12,15 @@ Public Class ProgramTests
         Program.Run(Function() Open(Of Form2)() Is Nothing AndAlso Click(Open(Of Form1)()?.Button1))
     End Sub
 
-    <Fact> Sub Label3ShowsTheAgreementAgain()
+    <Fact> Sub Label3ShowsTheAgreementAgainAndEitherButtonClosesIt()
         Dim form As Form1 = Nothing
-        Program.Run(AddressOf Started,
-                    Function()
-                        form = Open(Of Form1)()
-                        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form.Label3, {EventArgs.Empty})
-                        Return True
-                    End Function,
-                    Function() Click(Open(Of Form2)()?.ButtonDecline),
+        Dim showAgreement As Func(Of Boolean) = Function()
+                                                    form = Open(Of Form1)()
+                                                    GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form.Label3, {EventArgs.Empty})
+                                                    Return True
+                                                End Function
+        Program.Run(AddressOf Started, showAgreement, Function() Click(Open(Of Form2)()?.ButtonDecline),
+                    showAgreement, Function() Open(Of Form2)() IsNot Nothing AndAlso Click(Open(Of Form2)().ButtonAccept),
                     Function() Open(Of Form2)() Is Nothing AndAlso Click(form.Button1))
     End Sub
 
