@@ -34,7 +34,7 @@ Public Class ProgramTests
             program.Start()
             For Each click As String In {"License Agreement"" mousemove --window %1 238 238", "Remote Screen"" mousemove --window %1 18 51", "Remote Screen"" mousemove --window %1 248 150"}
                 Thread.Sleep(2000)
-                Process.Start("xdotool", "search --sync --onlyvisible --name """ & click & " click 1").WaitForExit()
+                Process.Start("xdotool", "search --sync --onlyvisible --name """ & click & " click 1").WaitForExit(20000)
             Next
             Dim ended As Boolean = program.WaitForExit(10000)
             If Not ended Then program.Kill()
