@@ -52,11 +52,11 @@ Public Class Comport
                     Dim start As Integer = received.IndexOf(2)
                     received.RemoveRange(0, If(start < 0, received.Count, start))
                     If received.Count < 8 Then Exit Do
-                    Dim frame As Byte() = received.ToArray()
-                    Dim length As Integer = BitConverter.ToInt32(frame, 4)
-                    If frame.Length < 8 + length Then Exit Do
+                    Dim length As Integer = BitConverter.ToInt32(received.GetRange(4, 4).ToArray(), 0)
+                    If received.Count < 8 + length Then Exit Do
+                    Dim frame As Byte() = received.GetRange(0, 8 + length).ToArray()
                     received.RemoveRange(0, 8 + length)
-                    RaiseEvent _ReceivedEvent(New ReceivedEventArgs With {.Message = frame.Skip(8).Take(length).ToArray(),
+                    RaiseEvent _ReceivedEvent(New ReceivedEventArgs With {.Message = frame.Skip(8).ToArray(),
                         .Version = frame(1), .TerminalID = BitConverter.ToUInt16(frame, 2), .Port = Me, .EventInUiThread = True})
                 Loop
             Catch ex As TimeoutException
