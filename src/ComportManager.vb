@@ -212,6 +212,7 @@ Public Class ComportManager
                                 ' Number is the count after adding, e.g. 2 when a second scanner
                                 ' opens.
                                 e.Number = CurrentComports.Count
+                                e.Port = newcom
                                 Call Comport_ConnectedEvent(e)
                             Catch ex As Exception
                             End Try
@@ -324,7 +325,10 @@ Public Class ComportManager
                         End If
                     End If
                 End If
+                mo.Dispose()
             Next
+            instances.Dispose()
+            pnpClass.Dispose()
         Catch ex As Exception
             ' Any WMI failure returns Nothing instead of a partial list, so callers can tell a
             ' failed scan from an empty one.
@@ -354,9 +358,9 @@ Public Class ComportManager
 
 
     Private Sub Comport_ConnectedEvent(e As ConnectedEventArgs)
-        ' Connect and disconnect events always reach handlers on the form's thread, and the
-        ' calling thread waits until they return.
-        _UserForm.Invoke(New delegateConnectedEventInUiThread(AddressOf ConnectedEventInUiThread), e)
+        ' Connect and disconnect events always reach handlers on the form's thread; the calling
+        ' thread, which holds the lock, does not wait for them, so handlers may read the list.
+        _UserForm.BeginInvoke(New delegateConnectedEventInUiThread(AddressOf ConnectedEventInUiThread), e)
     End Sub
 
     Private Delegate Sub delegateConnectedEventInUiThread(e As ConnectedEventArgs)
@@ -378,7 +382,7 @@ Public Class ComportManager
 
                 Dim newEvent As New ConnectedEventArgs
                 Dim newOpened As New OpenedPort(e.Port, e.Port.PortType)
-                CurrentComports.Add(newOpened)
+                If Not CurrentComports.Cast(Of OpenedPort).Any(Function(p) p.Com.portName = e.Port.portName) Then CurrentComports.Add(newOpened)
                 newEvent.Port = e.Port
                 newEvent.Number = CurrentComports.Count
                 RaiseEvent ConnectedEvent(Me, newEvent)
@@ -405,7 +409,7 @@ Public Class ComportManager
 
 
     Private Sub Comport_DisconnectedEvent(e As DisconnectedEventArgs)
-        _UserForm.Invoke(New delegateDisconnectedEventInUiThread(AddressOf DisconnectedEventInUiThread), e)
+        _UserForm.BeginInvoke(New delegateDisconnectedEventInUiThread(AddressOf DisconnectedEventInUiThread), e)
     End Sub
 
     Private Delegate Sub delegateDisconnectedEventInUiThread(e As DisconnectedEventArgs)

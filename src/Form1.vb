@@ -31,7 +31,7 @@ Public Class Form1
     Protected Overrides Sub WndProc(ByRef m As Message)
         MyBase.WndProc(m)
         If m.Msg = WM_DEVICECHANGE Then
-            ComportMngr.onDeviceChanged(m)
+            ComportMngr?.onDeviceChanged(m)
         End If
     End Sub
 
@@ -80,7 +80,7 @@ Public Class Form1
             prevReceivedMessage.Item(e.Port.portName) = e.Message
         End If
 
-        While msgIndex < e.Message.Length
+        While msgIndex + 8 <= e.Message.Length
             Dim aPortName As String = e.Port.portName
             Dim aTerminalID As Integer = e.TerminalID
             If e.Version >= 3 Then
@@ -89,7 +89,7 @@ Public Class Form1
                 aPortName = Format(aTerminalID, "0000")
             End If
 
-            pPacket = BitConverter.ToInt16(e.Message, msgIndex)
+            pPacket = BitConverter.ToUInt16(e.Message, msgIndex)
 
             ' Only a packet whose word at byte offset 6 is 65535 triggers a redraw, and the whole
             ' message, not just this packet, goes to the capture window.

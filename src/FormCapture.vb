@@ -11,7 +11,7 @@ Public Class FormCapture
         Text = name
         Dim image As Bitmap = Nothing
         Dim index As Integer = 0
-        While index < message.Length
+        While index + 8 <= message.Length
             Dim words As Integer = BitConverter.ToUInt16(message, index)
             Dim x As Integer = BitConverter.ToUInt16(message, index + 2)
             Dim y As Integer = BitConverter.ToUInt16(message, index + 4)

@@ -12,6 +12,7 @@ Public Class PortTests
     End Function
 
     <Fact> Sub UsbConnectsOnlyTheTerminalsThatMatchAndUncheckingClosesThem()
+        Dim opened As New List(Of String)
         Dim closed As New List(Of String)
         Using scanner As New Link("COM21"), otherRevision As New Link("COM22"), otherBus As New Link("COM23"), otherClass As New Link("COM24")
             Inventory(Device("COM22", "USB\VID_065A&PID_A002\2", "USB\VID_065A&PID_A002&REV_4000"),
@@ -20,12 +21,15 @@ Public Class PortTests
                       Device("COM21", "USB\VID_065A&PID_A002\1"))
             Program.Run(AddressOf Started, AddressOf Main,
                         Function()
+                            ' A handler may read the list while the scan that raised it goes on.
+                            AddHandler form.ComportMngr.ConnectedEvent, Sub(sender, e) opened.Add($"{e.Port?.portName} {form.ComportMngr.count}")
                             AddHandler form.ComportMngr.DisconnectedEvent, Sub(sender, e) closed.Add(e.Port.portName)
                             Return CheckUsb(True)
                         End Function,
                         Function() form.ButtonCapture.Enabled AndAlso form.LabelConnect.Enabled AndAlso CheckUsb(False),
                         Function() Not form.ButtonCapture.Enabled AndAlso Not form.LabelConnect.Enabled AndAlso Click(form.Button1))
         End Using
+        Assert.Equal({"COM21 1"}, opened)
         Assert.Equal({"COM21"}, closed)
     End Sub
 
@@ -33,7 +37,14 @@ Public Class PortTests
         Dim capture As FormCapture = Nothing
         Using terminal As New Link("COM25")
             Inventory()
-            Program.Run(AddressOf Started, AddressOf Main, Function() CheckUsb(True),
+            RemoteScreenOPH.My.Settings.AcceptEULA = False
+            Program.Run(Function()
+                            ' A device that comes while the agreement is still asked for.
+                            If Open(Of Form2)() Is Nothing Then Return False
+                            DeviceChanged(Open(Of Form1)(), True, "COM25")
+                            Return True
+                        End Function,
+                        AddressOf Started, AddressOf Main, Function() CheckUsb(True),
                         Function()
                             Inventory(Device("COM25", "USB\VID_065A&PID_A002\5"))
                             DeviceChanged(form, True, "COM25")
@@ -76,9 +87,11 @@ Public Class PortTests
                             Assert.Equal({Color.Red, Color.Lime, Color.Blue, Color.White}.Select(Function(c) c.ToArgb()),
                                          {image.GetPixel(1, 0), image.GetPixel(2, 0), image.GetPixel(1, 1), image.GetPixel(2, 1)}.Select(Function(c) c.ToArgb()))
                             capture.Text = ""
-                            Return terminal.Send(screen.Concat(Frame(2, 7, 3, 1, 1, 65535)).ToArray())
+                            ' A packet whose length word is 65534, and one shorter than 8 bytes, are passed over.
+                            Return terminal.Send(screen.Concat(Frame(2, 7, 65534, 1, 1, 1)).Concat(Frame(2, 7, 3, 2, 2, 65535, 3)).
+                                                 Concat(Frame(2, 7, 3, 1, 1, 65535)).ToArray())
                         End Function,
-                        Function() capture.Text = "COM26" AndAlso Click(form.ButtonCapture),
+                        Function() capture.PictureBox1.Image.Width = 1 AndAlso Click(form.ButtonCapture),
                         Function() Open(Of FormCapture)() Is capture,
                         Function()
                             capture.Close()

@@ -18,9 +18,14 @@ End Class
 
 Public Class ManagementObject
     Inherits ManagementBaseObject
+
+    ' Nothing to release: the properties are read from a file.
+    Public Sub Dispose()
+    End Sub
 End Class
 
 Public Class ManagementClass
+    Inherits ManagementObject
     Private ReadOnly className As String
 
     Public Sub New(path As String)
@@ -59,6 +64,10 @@ Public Class ManagementObjectCollection
     Public Function GetEnumerator() As ManagementObjectEnumerator
         Return New ManagementObjectEnumerator(instances.GetEnumerator())
     End Function
+
+    Public Sub Dispose()
+        instances.Clear()
+    End Sub
 
     Public Class ManagementObjectEnumerator
         Implements IDisposable
