@@ -45,19 +45,20 @@ Public Class Comport
                 Dim count As Integer = port.Read(chunk, 0, chunk.Length)
                 ' Nothing read at once: the other end of the link has gone, so wait for a change.
                 If count = 0 Then Thread.Sleep(port.ReadTimeout)
-                received.AddRange(chunk.Take(count))
+                received.AddRange(New ArraySegment(Of Byte)(chunk, 0, count))
                 ' A frame: 0x02, the version, the terminal ID (UInt16), the length N (Int32) and N
                 ' bytes of message. Bytes before a 0x02 are skipped.
                 Do
                     Dim start As Integer = received.IndexOf(2)
                     received.RemoveRange(0, If(start < 0, received.Count, start))
                     If received.Count < 8 Then Exit Do
-                    Dim length As Integer = BitConverter.ToInt32(received.GetRange(4, 4).ToArray(), 0)
+                    Dim header As Byte() = received.GetRange(0, 8).ToArray()
+                    Dim length As Integer = BitConverter.ToInt32(header, 4)
                     If received.Count < 8 + length Then Exit Do
-                    Dim frame As Byte() = received.GetRange(0, 8 + length).ToArray()
+                    Dim message As Byte() = received.GetRange(8, length).ToArray()
                     received.RemoveRange(0, 8 + length)
-                    RaiseEvent _ReceivedEvent(New ReceivedEventArgs With {.Message = frame.Skip(8).ToArray(),
-                        .Version = frame(1), .TerminalID = BitConverter.ToUInt16(frame, 2), .Port = Me, .EventInUiThread = True})
+                    RaiseEvent _ReceivedEvent(New ReceivedEventArgs With {.Message = message,
+                        .Version = header(1), .TerminalID = BitConverter.ToUInt16(header, 2), .Port = Me, .EventInUiThread = True})
                 Loop
             Catch ex As TimeoutException
             Catch ex As Exception
