@@ -274,11 +274,11 @@ Public Class ComportManager
 #End Region
 
     Private Function SearchScannerPorts() As ArrayList
-        Dim bHadBluetooth As Object = False
+        Dim bHadBluetooth As Boolean = False
         ' Takes the first "COMn" in the friendly name, e.g. "USB Serial (COM7)" gives "COM7".
         ' Devices with no match are skipped.
-        Dim regexCom As Object = New Regex("(COM\d+)")
-        Dim Possibleports As Object = New ArrayList
+        Dim regexCom As New Regex("(COM\d+)")
+        Dim Possibleports As New ArrayList
         Try
             Dim pnpClass As New ManagementClass("Win32_PnPEntity")
             Dim instances As ManagementObjectCollection = pnpClass.GetInstances
