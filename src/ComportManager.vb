@@ -168,11 +168,11 @@ Public Class ComportManager
     Public Sub UpdatePorts(param As UpdatePortParams)
         ' Each update runs on a new thread so the caller, such as the form's message handling, is
         ' not held up by the WMI query.
-        Dim newThread As New Thread(AddressOf UpdataThread)
+        Dim newThread As New Thread(AddressOf UpdateThread)
         newThread.Start(param)
     End Sub
 
-    Private Sub UpdataThread(param As UpdatePortParams)
+    Private Sub UpdateThread(param As UpdatePortParams)
         ' The lock is held for the whole scan so that update threads started close together apply
         ' one after another; count and openedPorts wait on the same lock.
         SyncLock syncCurrentPorts
@@ -202,7 +202,7 @@ Public Class ComportManager
                                 ' Handlers are attached before Open so any event the port raises
                                 ' while opening reaches this class.
                                 AddHandler newcom._ReceivedEvent, AddressOf Comport_ReceivedEvent
-                                AddHandler newCom._BTChangedEvent, AddressOf Comport_BTChangedEvent
+                                AddHandler newcom._BTChangedEvent, AddressOf Comport_BTChangedEvent
                                 newcom.Open()
 
                                 Dim newOpened As New OpenedPort(newcom, possiblePort.Type)

@@ -35,14 +35,14 @@ Public Class Form1
         End If
     End Sub
 
-    Private Sub ComportMngr_ConectedEvent(sender As Object, e As ConnectedEventArgs) Handles ComportMngr.ConnectedEvent
+    Private Sub ComportMngr_ConnectedEvent(sender As Object, e As ConnectedEventArgs) Handles ComportMngr.ConnectedEvent
         NowConnected = True
         LabelConnect.Enabled = True
         ButtonCapture.BackColor = Color.FromArgb(128, 128, 255)
         ButtonCapture.Enabled = True
     End Sub
 
-    Private Sub ComportMngr_DisconectedEvent(sender As Object, e As DisconnectedEventArgs) Handles ComportMngr.DisconnectedEvent
+    Private Sub ComportMngr_DisconnectedEvent(sender As Object, e As DisconnectedEventArgs) Handles ComportMngr.DisconnectedEvent
 
         If e.Port IsNot Nothing AndAlso CurrentCaptures.Item(e.Port.portName) IsNot Nothing Then
             Dim aCurrentCapture As Hashtable = CType(CurrentCaptures.Item(e.Port.portName), Hashtable)
