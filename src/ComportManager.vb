@@ -392,9 +392,9 @@ Public Class ComportManager
                 Dim RemoveEvent As New DisconnectedEventArgs
                 ' Exit For right after Remove keeps the For Each from going on over a changed
                 ' list.
-                For Each index As OpenedPort In CurrentComports
-                    If index.Com.portName = e.Port.portName Then
-                        CurrentComports.Remove(index)
+                For Each port As OpenedPort In CurrentComports
+                    If port.Com.portName = e.Port.portName Then
+                        CurrentComports.Remove(port)
                         Exit For
                     End If
                 Next
