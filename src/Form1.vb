@@ -82,11 +82,10 @@ Public Class Form1
 
         While msgIndex + 8 <= e.Message.Length
             Dim aPortName As String = e.Port.portName
-            Dim aTerminalID As Integer = e.TerminalID
             If e.Version >= 3 Then
                 ' From version 3 on, the window is given the terminal ID as four digits, e.g. 7
                 ' becomes "0007", but it is still looked up by port name.
-                aPortName = Format(aTerminalID, "0000")
+                aPortName = Format(e.TerminalID, "0000")
             End If
 
             pPacket = BitConverter.ToUInt16(e.Message, msgIndex)
