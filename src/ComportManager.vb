@@ -19,9 +19,9 @@ Public Class ComportManager
 
     <StructLayout(LayoutKind.Sequential)>
     Private Structure DEV_BROADCAST_HDR
-        Public dbcp_size As UInt32
-        Public dbcp_devicetype As UInt32
-        Public dbcp_reserved As UInt32
+        Public dbch_size As UInt32
+        Public dbch_devicetype As UInt32
+        Public dbch_reserved As UInt32
     End Structure
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
@@ -154,7 +154,7 @@ Public Class ComportManager
             ' The header is read first to check the type; only port broadcasts are read again in
             ' full to get the name.
             Dim hdr As DEV_BROADCAST_HDR = CType(Marshal.PtrToStructure(m.LParam, GetType(DEV_BROADCAST_HDR)), DEV_BROADCAST_HDR)
-            If hdr.dbcp_devicetype = DBT_DEVTYP_PORT Then
+            If hdr.dbch_devicetype = DBT_DEVTYP_PORT Then
                 Dim port As DEV_BROADCAST_PORT = CType(Marshal.PtrToStructure(m.LParam, GetType(DEV_BROADCAST_PORT)), DEV_BROADCAST_PORT)
                 Dim bRemove As Boolean = False
                 If newEv = DevChangeEvent.DBT_DEVICEREMOVECOMPLETE Then bRemove = True
